@@ -240,20 +240,22 @@ Public Class CF
             Dim lenS = Math.Min(lenA, lenB)
 
             For i = 1 To lenS
-                If a.terms(i) > b.terms(i) Then
-                    If i Mod 2 = 0 Then 'if rational terms is a-after-ward (standard definition SelfContinuedFractions, our word; zero based numbering)
+                If a.terms(i) <> b.terms(i) Then
+                    If (i Mod 2 = 0) = (a.terms(i) > b.terms(i)) Then 'if rational terms is a-after-ward (standard definition SelfContinuedFractions, our word; zero based numbering)
                         Return True 'the number is bigger convex, b-after-word is concav => a>b
-                    Else 'i odd
+                    Else
                         Return False
                     End If
                 End If
             Next
-            If lenS = 0 Then
-                Return a.terms.Count > b.terms.Count
-            ElseIf lenS Mod 2 <> 0 Then
-                Return True
-            Else
+            ' One list is the start of the other. The longer one has a larger term at index lenS,
+            ' its term plus the inverted tail, so the same even/odd rule decides.
+            If lenA = lenB Then
                 Return False
+            ElseIf lenS Mod 2 <> 0 Then
+                Return lenA < lenB
+            Else
+                Return lenA > lenB
             End If
 
         End If
@@ -323,7 +325,7 @@ Public Class CF
 
             ' Both operands are single terms, so their product is the result.
             If max + min = 0 Then
-                resultCF = New CF(a.terms(0) * b.terms(0))
+                resultCF = New CF(CType(a.terms(0) * b.terms(0), Rational))
                 Exit Try
             End If
 

@@ -123,6 +123,7 @@ Module Program
             ' posPeriodic is module state left by parsing B. Clearing it keeps B's period from
             ' carrying into getMathML or the next parse.
             posPeriodic = -1
+            sResult &= getMathML(Split(cfResult.ToString(), " = ")(0), cfResult) & vbCrLf
             If IsATest Then
                 dA = opA.ToDouble()
                 dB = opB.ToDouble()
