@@ -52,8 +52,7 @@ Public Class ProgramTests
         Dim output = Run("", "pi", "+", "e")
         Dim values = Regex.Matches(output, "\n= (\d+)/(\d+)").Select(Function(m) (BigInteger.Parse(m.Groups(1).Value), BigInteger.Parse(m.Groups(2).Value))).ToList()
         Dim a = values(0), b = values(1), sum = values(2)
-        Assert.Equal(a.Item1 * b.Item2 + b.Item1 * a.Item2, sum.Item1 * (a.Item2 * b.Item2) / sum.Item2)
-        Assert.Equal(BigInteger.Zero, sum.Item1 * (a.Item2 * b.Item2) Mod sum.Item2)
+        Assert.Equal((a.Item1 * b.Item2 + b.Item1 * a.Item2) * sum.Item2, sum.Item1 * a.Item2 * b.Item2)
     End Sub
 
     <Theory>
