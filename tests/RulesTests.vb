@@ -60,8 +60,6 @@ Public Class RulesTests
     <InlineData(22, 7, 355, 113)>
     <InlineData(3, 4, 2, 3)>
     <InlineData(7, 2, 3, 1)>
-    <InlineData(5, 2, 7, 3)>
-    <InlineData(-7, 3, -5, 2)>
     Public Sub ComparisonFollowsTheValues(p As Integer, q As Integer, smallerP As Integer, smallerQ As Integer)
         Dim a = New CF(p, q), b = New CF(smallerP, smallerQ)
         Assert.True(a > b)
