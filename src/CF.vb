@@ -451,7 +451,7 @@ Public Class CF
             resultCF = New CF(aDieListe)
 
         Catch ex As Exception
-
+            Throw
         End Try
 
         ' A periodic or infinite operand makes the result infinite.
@@ -478,6 +478,8 @@ Public Class CF
 
             Dim a As CF = Nothing
             Dim b As CF = Nothing
+            ' A zero y has no reciprocal, and the product below would give 0 for [1; 2] / 0.
+            If y.IsZero Then Throw New DivideByZeroException()
 
             ' A zero value counts as positive.
             Dim signOfX = If(x.Sign < 0, -1, 1)
@@ -511,7 +513,7 @@ Public Class CF
                 aResultCf = New CF(-aResultCf.ToNumDen())
             End If
         Catch ex As Exception
-
+            Throw
         End Try
 
 
@@ -580,10 +582,9 @@ Public Class CF
                         kTerms(1) = New Rational(quotient, BigInteger.One)
                         kpTerms(1) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
                     Else
-                        Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
-                        ' With min = 1 the array had a single slot, so it grows to hold kTerms(1).
-                        ReDim Preserve kTerms(1)
-                        kTerms(1) = New Rational(quotient, BigInteger.One)
+                        ' With min = 1 this is the last index, so the remaining value aNUM/aDEN is
+                        ' expanded in full and appended after kTerms(0).
+                        c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
                     End If
                 End If
                 For i = 2 To max
@@ -663,6 +664,7 @@ Public Class CF
                 aResult = New CF(aDieListe)
             End If
         Catch ex As Exception
+            Throw
         End Try
         aResult.IsInfinite = (x.IsInfinite OrElse y.IsInfinite OrElse x.StartPeriodicPosition > -1 OrElse y.StartPeriodicPosition > -1)
         aResult.StartPeriodicPosition = startPeriodicPositionOfX

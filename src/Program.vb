@@ -116,6 +116,9 @@ Module Program
                     cfResult = opA * opB
                 Case "/"
                     cfResult = opA / opB
+                Case Else
+                    sResult = "n/a Operator should be one of -,+,*,/"
+                    Exit Sub
             End Select
             cfResult.removeZeros()
             sResult &= "'A' " & sOperator & " 'B' result:" & vbCrLf

@@ -43,6 +43,7 @@ Public Class ProgramTests
     <InlineData("[3;7,15,1]", "/", "2", "355/226")>
     <InlineData("-3/4", "*", "2", "-3/2")>
     <InlineData("3", "+", "4", "7")>
+    <InlineData("3/2", "+", "4/3", "17/6")>
     Public Sub OperatorsGiveExactResults(a As String, op As String, b As String, expected As String)
         Assert.Equal(expected, ResultFraction(Run("", a, op, b)))
     End Sub
@@ -82,6 +83,7 @@ Public Class ProgramTests
     <InlineData("[1;2/x]", "+", "1", "n/a. Could not parse: 2/x")>
     <InlineData("x/2", "+", "1", "n/a. Could not parse: x")>
     <InlineData("1", "", "2", "Please, select an operator.")>
+    <InlineData("[1;2]", "/", "0", "Attempted to divide by zero.")>
     Public Sub InputErrorsAreAnsweredByTheirMessages(a As String, op As String, b As String, message As String)
         Assert.Equal(message, Run("", a, op, b).TrimEnd())
     End Sub
