@@ -103,7 +103,7 @@ Public Class CF
 
     Public Sub getTerms()
         Dim quotient, remainder As BigInteger
-        Dim a As BigInteger = CType(r.NumToDouble, BigInteger)
+        Dim a As BigInteger = r.Num
         Dim b As BigInteger = r.Den
         Do
             quotient = BigInteger.DivRem(a, b, remainder) 'we look better to the right, like in my book
@@ -379,10 +379,10 @@ Public Class CF
                 If min > i Then
                     ' Integer division of aNUM/aDEN. Both are non-negative here, so the result is
                     ' the floor.
-                    Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                    Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                     kTerms(i) = New Rational(quotient, BigInteger.One)
                     If startPeriodicPositionOfX = -1 Then
-                        kpTerms(i) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                         For j = 1 To i - 2
                             ' When two consecutive exact values match an earlier consecutive pair,
                             ' the expansion repeats from j - 1. The array is cut to the terms
@@ -403,7 +403,7 @@ Public Class CF
                 Else
                     ' At the last index the remaining value aNUM/aDEN is expanded in full and
                     ' appended after kTerms.
-                    c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
+                    c = New CF(aNUM.Num * aDEN.Den, aNUM.Den * aDEN.Num)
                 End If
             Next
 
@@ -423,10 +423,10 @@ Public Class CF
                     a.K_aj(max - 1, 2) * b.K_aj(i - 1, 2)) * K_aj(i - 1, 1, kTerms)
                 End If
                 If min > i Then
-                    Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                    Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                     kTerms(i) = New Rational(quotient, BigInteger.One)
                     If startPeriodicPositionOfX = -1 Then
-                        kpTerms(i) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                         For j = 1 To i - 2
                             If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
                                 startPeriodicPositionOfX = j - 1
@@ -441,7 +441,7 @@ Public Class CF
                         End If
                     End If
                 Else
-                    c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
+                    c = New CF(aNUM.Num * aDEN.Den, aNUM.Den * aDEN.Num)
                 End If
             Next
 
@@ -578,13 +578,13 @@ Public Class CF
                     Dim aNUM As Rational = a.terms(1) * b.terms(1)
                     Dim aDEN As Rational = a.terms(1) + b.terms(1)
                     If min > 1 Then
-                        Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                         kTerms(1) = New Rational(quotient, BigInteger.One)
-                        kpTerms(1) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        kpTerms(1) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                     Else
                         ' With min = 1 this is the last index, so the remaining value aNUM/aDEN is
                         ' expanded in full and appended after kTerms(0).
-                        c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
+                        c = New CF(aNUM.Num * aDEN.Den, aNUM.Den * aDEN.Num)
                     End If
                 End If
                 For i = 2 To max
@@ -604,10 +604,10 @@ Public Class CF
                         aDEN = (a.K_aj(i, 1) * b.K_aj(i, 1) * K_aj(i - 2, 2, kTerms) - (a.K_aj(i - 1, 2) * b.K_aj(i, 1) + b.K_aj(i - 1, 2) * a.K_aj(i, 1)) * K_aj(i - 1, 1, kTerms))
                     End If
                     If min > i Then
-                        Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                         kTerms(i) = New Rational(quotient, BigInteger.One)
                         If startPeriodicPositionOfX = -1 Then 'search for lowest index before that periodic terms are repead
-                            kpTerms(i) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                            kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                             For j = 1 To i - 2
                                 If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
                                     startPeriodicPositionOfX = j - 1
@@ -622,7 +622,7 @@ Public Class CF
                             End If
                         End If
                     Else 'K may min = max
-                        c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
+                        c = New CF(aNUM.Num * aDEN.Den, aNUM.Den * aDEN.Num)
                     End If
                 Next
                 For i = max + 1 To min
@@ -636,10 +636,10 @@ Public Class CF
                         aDEN = (a.K_aj(max, 1) * b.K_aj(i, 1) * K_aj(i - 2, 2, kTerms) - (a.K_aj(max - 1, 2) * b.K_aj(i, 1) + b.K_aj(i - 1, 2) * a.K_aj(max, 1)) * K_aj(i - 1, 1, kTerms))
                     End If
                     If min > i Then
-                        Dim quotient As BigInteger = CType(aNUM.NumToDouble, BigInteger) * aDEN.Den / (CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                        Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                         kTerms(i) = New Rational(quotient, BigInteger.One)
                         If startPeriodicPositionOfX = -1 Then 'search for lowest index before that periodic terms are repead
-                            kpTerms(i) = New Rational(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, CType(aDEN.NumToDouble, BigInteger) * aNUM.Den)
+                            kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                             For j = 1 To i - 2
                                 If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
                                     startPeriodicPositionOfX = j - 1
@@ -654,7 +654,7 @@ Public Class CF
                             End If
                         End If
                     Else
-                        c = New CF(CType(aNUM.NumToDouble, BigInteger) * aDEN.Den, aNUM.Den * CType(aDEN.NumToDouble, BigInteger))
+                        c = New CF(aNUM.Num * aDEN.Den, aNUM.Den * aDEN.Num)
                     End If
                 Next
 
@@ -721,7 +721,7 @@ Public Class CF
         Dim t0 As Rational = (-1.0 - a.terms(0))
         Dim ta = a.K_aj(lenA, 1)
         Dim tb = a.K_aj(lenA, 1) - a.K_aj(lenA - 1, 2)
-        Dim c = New CF(CType(ta.NumToDouble, BigInteger) * tb.Den, ta.Den * CType(tb.NumToDouble, BigInteger)) 'invert fraction
+        Dim c = New CF(ta.Num * tb.Den, ta.Den * tb.Num) 'invert fraction
         t.Add(t0)
         t.AddRange(c.terms)
         Return New CF(t)
@@ -786,8 +786,8 @@ Public Class CF
         Dim xn As Rational = K_aj(m, 0) 'xn = number
         Dim q As Rational = K_aj(m - 1, 1)
 
-        Dim n = xn.Num * q.Denom
-        Dim d = xn.Denom * q.Num
+        Dim n = xn.Num * q.Den
+        Dim d = xn.Den * q.Num
         Dim d1 = BigInteger.GreatestCommonDivisor(n, d) 'to prevent big not need numerator && denominator and make easier
 
         Return New Rational(n / d1, d / d1)
@@ -801,8 +801,8 @@ Public Class CF
         Dim xn As Rational = K_aj(m, 0)
         Dim q As Rational = K_aj(m - 1, 1)
 
-        Dim n = xn.Num * q.Denom
-        Dim d = xn.Denom * q.Num
+        Dim n = xn.Num * q.Den
+        Dim d = xn.Den * q.Num
         Dim d1 = BigInteger.GreatestCommonDivisor(n, d) 'to prevent big not need numerator && denominator and make easier
 
         Dim rationale = New Rational(n / d1, d / d1)

@@ -38,22 +38,6 @@ Public Class Rational
         Den = BigInteger.Pow(2, twos)
     End Sub
 
-    ''' <summary>
-    ''' The same value as Den, under the name that CF's ToNumDen and ToDouble read.
-    ''' </summary>
-    Public ReadOnly Property Denom As BigInteger
-        Get
-            Return Den
-        End Get
-    End Property
-
-    ''' <summary>
-    ''' The numerator, unrounded: the callers turn it back into a BigInteger for exact division.
-    ''' </summary>
-    Public Function NumToDouble() As BigInteger
-        Return Num
-    End Function
-
     Public ReadOnly Property Sign As Integer
         Get
             Return Num.Sign
