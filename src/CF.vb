@@ -74,9 +74,8 @@ Public Class CF
         Else
             Me.terms.AddRange(terms)
         End If
-        Dim q = ToNumDen()
-        r = q
-        rInitial = New Rational(q)
+        r = ToNumDen()
+        rInitial = New Rational(r)
     End Sub
 
     Public Sub New(ByVal terms As List(Of Rational), ByVal startPositionPeriodic As Integer) '0-based
@@ -198,8 +197,7 @@ Public Class CF
 
     Public ReadOnly Property Sign As Integer
         Get
-            Dim a = ToNumDen()
-            Return a.Sign
+            Return ToNumDen().Sign
         End Get
     End Property
 
@@ -292,19 +290,16 @@ Public Class CF
 
             signOfX = x.Sign
             signOfY = y.Sign
-            Dim newSign = signOfX * signOfY
             ' A negative input is replaced by the expansion of its absolute value; a positive one
             ' by a new CF over its terms.
             If signOfX = -1 Then
-                Dim y2a = x.ToNumDen()
-                a = New CF(-y2a)
+                a = New CF(-x.ToNumDen())
             Else
                 a = New CF(x.terms) 'makes solid copy ,the list is not ok
             End If
             a.StartPeriodicPosition = x.StartPeriodicPosition
             If signOfY = -1 Then
-                Dim y2b = y.ToNumDen()
-                b = New CF(-y2b)
+                b = New CF(-y.ToNumDen())
             Else
                 b = New CF(y.terms) 'make solid copy
             End If
@@ -486,15 +481,13 @@ Public Class CF
             Dim signOfY = If(y.Sign < 0, -1, 1)
             Dim newSign = signOfX * signOfY
             If signOfX = -1 Then
-                Dim y2a = x.ToNumDen()
-                a = New CF(-y2a)
+                a = New CF(-x.ToNumDen())
             Else
                 a = New CF(x.ToNumDen())
             End If
 
             If signOfY = -1 Then
-                Dim y2b = y.ToNumDen()
-                b = New CF(-y2b)
+                b = New CF(-y.ToNumDen())
             Else
                 b = New CF(y.terms)
             End If
@@ -805,8 +798,7 @@ Public Class CF
         Dim d = xn.Den * q.Num
         Dim d1 = BigInteger.GreatestCommonDivisor(n, d) 'to prevent big not need numerator && denominator and make easier
 
-        Dim rationale = New Rational(n / d1, d / d1)
-        Return rationale.ToDouble
+        Return New Rational(n / d1, d / d1).ToDouble
 
     End Function
 
@@ -815,12 +807,10 @@ Public Class CF
     ''' start to the last stored term, and ",..." marks an infinite expansion.
     ''' </summary>
     Public Overrides Function ToString() As String
-        Dim posPeriodic = StartPeriodicPosition
-
         Dim s = ""
         Dim xx As Integer = terms.ExtraCount
         For i = 0 To terms.Count - 1 + xx
-            If i = posPeriodic Then
+            If i = StartPeriodicPosition Then
                 s += "("
             End If
             s += terms(i).ToString()
@@ -828,11 +818,10 @@ Public Class CF
                 s += ")"
             End If
             If i < terms.Count - 1 + xx Then
-                s += CStr(IIf(i = 0, "; ", ", "))
+                s += If(i = 0, "; ", ", ")
             End If
         Next
-        Dim cfValue = ToNumDen()
-        Dim infinite = CStr(IIf(IsInfinite, ",...", ""))
+        Dim infinite = If(IsInfinite, ",...", "")
         s = "[" & s & infinite & "] = "
         'numeric
         Dim rtnl = ToNumDen()

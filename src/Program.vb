@@ -187,11 +187,10 @@ Module Program
             message = "n/a: missing operand value."
             Return False
         Else
-            ReDim ai(1)
             ' The integer part becomes simply the first term.
             s = s.Replace(";", ",")
             ' This must run before the next line, which strips the ', ...' it looks for.
-            IsInfinite = IIf(s.IndexOf("...") > -1, True, False)
+            IsInfinite = s.IndexOf("...") > -1
             s = Regex.Replace(s, ",\s*\.+\s*", "") ' remove ", ..."
             Dim ar = Split(s, ",")
             ReDim ai(ar.Length - 1)
@@ -231,9 +230,9 @@ Module Program
                     If InStr(s, "/") <> 0 Then
                         ' One term with fraction
                         Dim ar_1 As String() = Split(s, "/")
-                        Dim bi(1) As Numerics.BigInteger
+                        Dim bi(1) As BigInteger
                         For j As Integer = 0 To 1
-                            If Not Numerics.BigInteger.TryParse(ar_1(j), bi(j)) Then
+                            If Not BigInteger.TryParse(ar_1(j), bi(j)) Then
                                 message = "n/a. Could not parse: " & ar_1(j) : Return False
                             End If
                         Next j
