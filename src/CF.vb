@@ -69,8 +69,8 @@ Public Class CF
     Public Sub New(ByVal terms As List(Of Rational)) 'array of terms; length 2 at least, except maybe last or first
         Me.terms = New TermsList
         If terms.Count = 1 Then ' after an operation or smth else
-            Dim dbl As New CF(terms(0))
-            Me.terms.AddRange(dbl.terms)
+            Dim expanded As New CF(terms(0))
+            Me.terms.AddRange(expanded.terms)
         Else
             Me.terms.AddRange(terms)
         End If
@@ -81,10 +81,10 @@ Public Class CF
     Public Sub New(ByVal terms As List(Of Rational), ByVal startPositionPeriodic As Integer) '0-based
         Me.terms = New TermsList
         If terms.Count = 1 Then ' after an operation or smth else
-            Dim dbl As New CF(terms(0))
-            Me.terms.AddRange(dbl.terms)
+            Dim expanded As New CF(terms(0))
+            Me.terms.AddRange(expanded.terms)
         Else
-            Me.terms = New TermsList(terms, StartPeriodicPosition)
+            Me.terms = New TermsList(terms, startPositionPeriodic)
         End If
         StartPeriodicPosition = startPositionPeriodic
         r = ToNumDen()
@@ -282,7 +282,7 @@ Public Class CF
         Dim resultCF As CF = Nothing
         Dim signOfX = 1
         Dim signOfY = 1
-        Dim startPeriodicPositionOfX As Integer = -1 '-1 for zero based, no period in X
+        Dim startPeriodicPositionOfResult As Integer = -1 '-1 for no period found
         Try
 
             Dim a As CF = Nothing
@@ -376,7 +376,7 @@ Public Class CF
                     ' the floor.
                     Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                     kTerms(i) = New Rational(quotient, BigInteger.One)
-                    If startPeriodicPositionOfX = -1 Then
+                    If startPeriodicPositionOfResult = -1 Then
                         kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                         For j = 1 To i - 2
                             ' When two consecutive exact values match an earlier consecutive pair,
@@ -384,13 +384,13 @@ Public Class CF
                             ' found, and min and max are set to 0 so the loop below does not run.
                             If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
                                 ReDim Preserve kTerms(i)
-                                startPeriodicPositionOfX = j - 1
+                                startPeriodicPositionOfResult = j - 1
                                 min = 0
                                 max = 0
                                 Exit For
                             End If
                         Next
-                        If startPeriodicPositionOfX > -1 Then
+                        If startPeriodicPositionOfResult > -1 Then
                             Exit For
                         End If
                     End If
@@ -420,18 +420,18 @@ Public Class CF
                 If min > i Then
                     Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                     kTerms(i) = New Rational(quotient, BigInteger.One)
-                    If startPeriodicPositionOfX = -1 Then
+                    If startPeriodicPositionOfResult = -1 Then
                         kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                         For j = 1 To i - 2
                             If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
-                                startPeriodicPositionOfX = j - 1
+                                startPeriodicPositionOfResult = j - 1
                                 ReDim Preserve kTerms(i)
                                 min = 0
                                 max = 0
                                 Exit For
                             End If
                         Next
-                        If startPeriodicPositionOfX > -1 Then
+                        If startPeriodicPositionOfResult > -1 Then
                             Exit For
                         End If
                     End If
@@ -453,7 +453,7 @@ Public Class CF
         resultCF.IsInfinite = (x.IsInfinite OrElse y.IsInfinite OrElse x.StartPeriodicPosition > -1 OrElse y.StartPeriodicPosition > -1)
         ' Replaces the period set by the constructor with the one from the repeat search, or -1 if
         ' none was found.
-        resultCF.StartPeriodicPosition = startPeriodicPositionOfX
+        resultCF.StartPeriodicPosition = startPeriodicPositionOfResult
         resultCF.removeZeros()
         ' The sign is applied by negating the exact value and expanding it again.
         If signOfX * signOfY = -1 Then
@@ -520,7 +520,7 @@ Public Class CF
         Dim aResult As CF = Nothing
         Dim signOfX = 1
         Dim signOfY = 1
-        Dim startPeriodicPositionOfX = -1 '-1
+        Dim startPeriodicPositionOfResult = -1
 
         Try
             Dim a = If(signOfX = -1, New CF(x.ToNumDen()), New CF(x.terms)) 'here we now about exactly capacity of the list
@@ -559,9 +559,9 @@ Public Class CF
                 dieNeuenTerms.Item(0) = kTerms(0)
                 aResult = New CF(dieNeuenTerms)
                 If x.StartPeriodicPosition > -1 Then
-                    startPeriodicPositionOfX = x.StartPeriodicPosition
+                    startPeriodicPositionOfResult = x.StartPeriodicPosition
                 ElseIf y.StartPeriodicPosition > -1 Then
-                    startPeriodicPositionOfX = y.StartPeriodicPosition
+                    startPeriodicPositionOfResult = y.StartPeriodicPosition
                 End If
             Else
                 If min >= 1 Then
@@ -599,18 +599,18 @@ Public Class CF
                     If min > i Then
                         Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                         kTerms(i) = New Rational(quotient, BigInteger.One)
-                        If startPeriodicPositionOfX = -1 Then 'search for lowest index before that periodic terms are repead
+                        If startPeriodicPositionOfResult = -1 Then 'search for lowest index before that periodic terms are repead
                             kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                             For j = 1 To i - 2
                                 If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
-                                    startPeriodicPositionOfX = j - 1
+                                    startPeriodicPositionOfResult = j - 1
                                     ReDim Preserve kTerms(i)
                                     min = 0
                                     max = 0
                                     Exit For
                                 End If
                             Next
-                            If startPeriodicPositionOfX > -1 Then
+                            If startPeriodicPositionOfResult > -1 Then
                                 Exit For
                             End If
                         End If
@@ -631,18 +631,18 @@ Public Class CF
                     If min > i Then
                         Dim quotient As BigInteger = aNUM.Num * aDEN.Den / (aDEN.Num * aNUM.Den)
                         kTerms(i) = New Rational(quotient, BigInteger.One)
-                        If startPeriodicPositionOfX = -1 Then 'search for lowest index before that periodic terms are repead
+                        If startPeriodicPositionOfResult = -1 Then 'search for lowest index before that periodic terms are repead
                             kpTerms(i) = New Rational(aNUM.Num * aDEN.Den, aDEN.Num * aNUM.Den)
                             For j = 1 To i - 2
                                 If kpTerms(i) = kpTerms(j) AndAlso kpTerms(i - 1) = kpTerms(j - 1) Then
-                                    startPeriodicPositionOfX = j - 1
+                                    startPeriodicPositionOfResult = j - 1
                                     ReDim Preserve kTerms(i)
                                     min = 0
                                     max = 0
                                     Exit For
                                 End If
                             Next
-                            If startPeriodicPositionOfX > -1 Then
+                            If startPeriodicPositionOfResult > -1 Then
                                 Exit For
                             End If
                         End If
@@ -660,7 +660,7 @@ Public Class CF
             Throw
         End Try
         aResult.IsInfinite = (x.IsInfinite OrElse y.IsInfinite OrElse x.StartPeriodicPosition > -1 OrElse y.StartPeriodicPosition > -1)
-        aResult.StartPeriodicPosition = startPeriodicPositionOfX
+        aResult.StartPeriodicPosition = startPeriodicPositionOfResult
         aResult.removeZeros()
         If signOfX * signOfY = -1 Then
             aResult = New CF(-aResult.ToNumDen())
@@ -808,8 +808,8 @@ Public Class CF
     ''' </summary>
     Public Overrides Function ToString() As String
         Dim s = ""
-        Dim xx As Integer = terms.ExtraCount
-        For i = 0 To terms.Count - 1 + xx
+        Dim extraCount As Integer = terms.ExtraCount
+        For i = 0 To terms.Count - 1 + extraCount
             If i = StartPeriodicPosition Then
                 s += "("
             End If
@@ -817,7 +817,7 @@ Public Class CF
             If StartPeriodicPosition > -1 AndAlso i = terms.Count - 1 Then
                 s += ")"
             End If
-            If i < terms.Count - 1 + xx Then
+            If i < terms.Count - 1 + extraCount Then
                 s += If(i = 0, "; ", ", ")
             End If
         Next

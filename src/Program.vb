@@ -217,8 +217,8 @@ Module Program
                 ' With more than one term, 'p/q' becomes one rational term of the list. A lone
                 ' 'p/q' takes the Else branch and returns CF(p, q) at once.
                 If InStr(s, "/") And (ar.Length > 1) Then
-                    Dim ar_1 As String() = Split(s, "/")
-                    If ar_1.Length <> 2 Then
+                    Dim pq As String() = Split(s, "/")
+                    If pq.Length <> 2 Then
                         message = "n/a. Could not parse: " & s
                         Return False
                     Else
@@ -229,11 +229,11 @@ Module Program
                 Else
                     If InStr(s, "/") <> 0 Then
                         ' One term with fraction
-                        Dim ar_1 As String() = Split(s, "/")
+                        Dim pq As String() = Split(s, "/")
                         Dim bi(1) As BigInteger
                         For j As Integer = 0 To 1
-                            If Not BigInteger.TryParse(ar_1(j), bi(j)) Then
-                                message = "n/a. Could not parse: " & ar_1(j) : Return False
+                            If Not BigInteger.TryParse(pq(j), bi(j)) Then
+                                message = "n/a. Could not parse: " & pq(j) : Return False
                             End If
                         Next j
                         cf = New CF(bi(0), bi(1))
