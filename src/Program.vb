@@ -315,8 +315,7 @@ Module Program
         Try
             ' A single non-periodic term is drawn as the integer alone. posPeriodic here is the
             ' module field left by the last parse.
-            If t.Length = 1 AndAlso posPeriodic = -1 Then
-            Else
+            If Not (t.Length = 1 AndAlso posPeriodic = -1) Then
                 m &= "<mo>+</mo>" & vbCrLf
                 ' -------------------------------------------------------------------
                 ' Now for the fraction part:

@@ -22,8 +22,6 @@ Public Class TermsList
             If index < Me.Count Then
                 Return (MyBase.Item(index))
             Else
-                If posPeriodic = 0 Then
-                End If
                 Dim newIndex = index
                 ' The index value could be an infinite value like termsList[300]
                 ' In this case any modulus calculation shall not be subtracted by 1.
@@ -33,8 +31,7 @@ Public Class TermsList
                 ' cf=[3;(7,15,292)]: cf.terms[5] = 7: pos.=5=0+(5-0) % 3=0+ 5 % 3 => [7]
                 ' cf=[3;(7,15,292)]: cf.terms[6] = 15: pos.=6=0+(6-0) % 3=0+ 6 % 3 => [15]
                 ' cf=[3;(4,(7,15,292),5)] cf.terms[6] = 292: pos.=6=2+(6-2) % 3=2+4 % 3 => 4%3 = 1 => [292]
-                If newIndex < Me.Count - 1 Then
-                Else
+                If newIndex >= Me.Count - 1 Then
                     ' Past the stored terms, the index wraps into the block from posPeriodic to
                     ' the last term. With terms 3,7,15,292 and posPeriodic 1, index 4 gives 1 + 3
                     ' Mod 3 = 1, i.e. 7.
