@@ -1,6 +1,7 @@
 ''' <summary>
-''' The jobs, run through Program.Main as a user starts it. Main keeps its state in the module and
-''' these tests redirect the Console, so they stay in one class, which xunit runs one at a time.
+''' The calculator's uses, run through Program.Main as a user starts it. Main keeps its state in
+''' the module and these tests redirect the Console, so they stay in one class, which xunit runs one
+''' at a time.
 ''' </summary>
 Public Class ProgramTests
     Private Shared Function Run(input As String, ParamArray args As String()) As String

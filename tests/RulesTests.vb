@@ -1,6 +1,6 @@
 ''' <summary>
-''' The rules the jobs rest on: Rational's reduced form and its late-bound arithmetic, and CF's
-''' terms, zero removal and order.
+''' The rules the calculations rest on: Rational's reduced form and its late-bound arithmetic, and
+''' CF's terms, zero removal and order.
 ''' </summary>
 Public Class RulesTests
     Private Shared Function Terms(cf As CF) As String
